@@ -65,8 +65,9 @@ TitleSTART:
             DX.ClearDrawScreen()
             DX.DrawGraph(0, 0, BackGroundImage, 0)
             DX.DrawGraph(211, 150, TitleImage, 1)
-            ' VB's / divides as floating point and CInt rounds, so 2 wins and 1 loss show 67%.
-            DX.DrawStringToHandle(0, 0, "あなたの勝率:" & CInt(My.Settings.Win / (My.Settings.Win + My.Settings.Lose) * 100) & "%", DX.GetColor(255, 255, 255), BigFont1)
+            ' VB's / divides as floating point and CInt rounds, so 2 wins and 1 loss show 67%; with
+            ' no match played yet the rate is 0%.
+            DX.DrawStringToHandle(0, 0, "あなたの勝率:" & If(My.Settings.Win + My.Settings.Lose = 0, 0, CInt(My.Settings.Win / (My.Settings.Win + My.Settings.Lose) * 100)) & "%", DX.GetColor(255, 255, 255), BigFont1)
             Dim MousePointX As Integer
             Dim MousePointY As Integer
             DX.GetMousePoint(MousePointX, MousePointY)
