@@ -3,7 +3,6 @@
 ' work with Windows Forms and System.Drawing: everything is drawn into an off-screen picture that
 ' one window shows, and the window's keys, mouse and typed characters are read back.
 Imports System.Drawing
-Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Text
 Imports System.Windows.Forms
@@ -85,6 +84,7 @@ Namespace DxLibDLL
             Return Color.FromArgb(r, g, b).ToArgb()
         End Function
 
+        ''' <summary>Text and boxes drawn from now on take param/255 opacity; the game draws no picture then.</summary>
         Public Shared Sub SetDrawBlendMode(mode As Integer, param As Integer)
             Alpha = If(mode = DX_BLENDMODE_ALPHA, param, 255)
         End Sub
@@ -118,12 +118,7 @@ Namespace DxLibDLL
         End Sub
 
         Public Shared Sub DrawExtendGraph(x1 As Integer, y1 As Integer, x2 As Integer, y2 As Integer, handle As Integer, trans As Integer)
-            If handle < 0 Then Return
-            Dim graph = Graphs(handle)
-            Using attributes As New ImageAttributes()
-                attributes.SetColorMatrix(New ColorMatrix With {.Matrix33 = Alpha / 255.0F})
-                Canvas.DrawImage(graph, New Rectangle(x1, y1, x2 - x1, y2 - y1), 0, 0, graph.Width, graph.Height, GraphicsUnit.Pixel, attributes)
-            End Using
+            If handle >= 0 Then Canvas.DrawImage(Graphs(handle), x1, y1, x2 - x1, y2 - y1)
         End Sub
 
         ''' <summary>A font of size pixels; a name this system lacks gives its default font.</summary>

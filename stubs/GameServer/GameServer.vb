@@ -123,9 +123,10 @@ Module GameServer
                 If Players(1 - place) IsNot Nothing Then
                     Fighting = True
                     Log("match started")
+                    ' One write, so that a waiting client reads both at once: its wait loop looks for
+                    ' START and would miss it if SET replaced it before the loop looked.
                     For Each player In Players
-                        Send(player, "START")
-                        Send(player, SetLine)
+                        Send(player, "START" & vbLf & SetLine)
                     Next
                 End If
             End SyncLock
