@@ -70,10 +70,11 @@ Namespace DxLibDLL
 
         Public Shared Sub WaitTimer(ms As Integer)
             Dim watch = Stopwatch.StartNew()
-            Do
-                ProcessMessage()
+            ProcessMessage()
+            Do While watch.ElapsedMilliseconds < ms
+                If Win IsNot Nothing Then Application.DoEvents()
                 Threading.Thread.Sleep(1)
-            Loop While watch.ElapsedMilliseconds < ms
+            Loop
         End Sub
 
         Public Shared Sub ClearDrawScreen()
