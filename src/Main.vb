@@ -266,17 +266,22 @@ AfterStart:
         My.Settings.Save()
 
         Dim ChangeHolds As Boolean = False
+        Dim ChangeAttacks As Boolean = False
         Dim TimeCount As Integer = 0
         Dim KeyCount As Integer = 0
         Dim Cycle As Integer = 0
 
         Dim FinishTarget As Boolean = True
 
-        ' Until FinishTarget is cleared, each incoming message replaces writeList. The two wait
-        ' loops below poll it for "START" and then for "SET".
+        ' Until FinishTarget is cleared or a message holds "SET", each incoming message replaces
+        ' writeList. The two wait loops below poll it for "START" and then for "SET"; stopping at
+        ' "SET" leaves the game's messages to the reader below.
         Task.Run(
                 Sub()
-                    Do While FinishTarget : writeList = tcp.GetMessage() : Loop
+                    Do While FinishTarget
+                        writeList = tcp.GetMessage()
+                        If writeList.IndexOf("SET") <> -1 Then Exit Do
+                    Loop
                     Console.WriteLine("finish for waiting")
                 End Sub
             )
@@ -407,14 +412,15 @@ EndWait:
             End If
 
             '攻撃ボタン処理
-            If DX.CheckHitKey(DX.KEY_INPUT_1) And gameMino.Score >= 10000 Then
+            ' ChangeAttacks allows one attack per key press, as ChangeHolds does for hold.
+            If DX.CheckHitKey(DX.KEY_INPUT_1) And gameMino.Score >= 10000 And Not ChangeAttacks Then
                 gameMino.AttackBuffer += 8
                 ' Timer is seconds since midnight and serves as this attack's ID.
                 gameMino.AttackID = Timer
                 gameMino.Score -= 10000
             End If
 
-            If DX.CheckHitKey(DX.KEY_INPUT_2) And gameMino.Score >= 7000 Then
+            If DX.CheckHitKey(DX.KEY_INPUT_2) And gameMino.Score >= 7000 And Not ChangeAttacks Then
                 Dim eBuf As Integer(,) = New Integer(22, 12) {}
                 ' Each pass shifts rows 0-20 down into rows 1-21, only for columns 2 to 11. Row 0
                 ' is never written, so after four passes rows 1 to 4 copy row 0 and row 21 holds
@@ -429,7 +435,7 @@ EndWait:
                 Next
                 gameMino.Score -= 7000
             End If
-            If DX.CheckHitKey(DX.KEY_INPUT_3) And gameMino.Score >= 2000 Then
+            If DX.CheckHitKey(DX.KEY_INPUT_3) And gameMino.Score >= 2000 And Not ChangeAttacks Then
                 ' Reduces AttackYou by 2, but not below 0.
                 gameMino.AttackYou -= 2
                 If gameMino.AttackYou < 0 Then
@@ -437,6 +443,7 @@ EndWait:
                 End If
                 gameMino.Score -= 2000
             End If
+            ChangeAttacks = DX.CheckHitKey(DX.KEY_INPUT_1) Or DX.CheckHitKey(DX.KEY_INPUT_2) Or DX.CheckHitKey(DX.KEY_INPUT_3)
 
 
             gameMino.LineClear()
@@ -659,7 +666,9 @@ Textureize:
                         My.Settings.Texture = BackTexture
                         My.Settings.Save()
                         Texture = BackTexture
-                        ' The images are reloaded so the new texture applies at once.
+                        ' The images are freed and reloaded so the new texture applies at once.
+                        DX.DeleteGraph(BackGroundImage)
+                        DX.DeleteGraph(TitleImage)
                         BackGroundImage = DX.LoadGraph(AppPath() & "\Image\" & Texture & "\BackGroundImage.bmp")
                         TitleImage = DX.LoadGraph(AppPath() & "\Image\" & Texture & "\Title.bmp")
                         PlayerName = UserName
@@ -701,8 +710,10 @@ Textureize:
             ' read on the previous frame.
             Select Case DX.CheckKeyInput(inputHandle)
                 Case 1
+                    DX.DeleteKeyInput(inputHandle)
                     Return "get/" & inputStr.ToString()
                 Case 2
+                    DX.DeleteKeyInput(inputHandle)
                     If inputStr.ToString() = "" Then inputStr.Append("empty")
                     Return "empty/" & inputStr.ToString()
             End Select
@@ -716,6 +727,7 @@ Textureize:
 
             IfEnd()
             If DX.CheckHitKey(DX.KEY_INPUT_ESCAPE) Then
+                DX.DeleteKeyInput(inputHandle)
                 If inputStr.ToString() = "" Then inputStr.Append("empty")
                 Return "empty/" & inputStr.ToString()
             End If

@@ -444,9 +444,9 @@ Public Class Mino
             If Left(msg, 1) = "X" Then
                 Exit Sub
             End If
-            ' Any message containing STOP anywhere stops play, checked before splitting into
-            ' lines.
-            If msg.IndexOf("STOP") <> -1 Then
+            ' A line starting with STOP stops play, checked before splitting into lines; STOP
+            ' inside an INFO line's name or chat does not.
+            If (vbLf & msg).IndexOf(vbLf & "STOP") <> -1 Then
 
                 ErrorStop = True
 

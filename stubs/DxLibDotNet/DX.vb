@@ -114,6 +114,12 @@ Namespace DxLibDLL
             Return Graphs.Count - 1
         End Function
 
+        Public Shared Sub DeleteGraph(handle As Integer)
+            If handle < 0 Then Return
+            Graphs(handle).Dispose()
+            Graphs(handle) = Nothing
+        End Sub
+
         Public Shared Sub DrawGraph(x As Integer, y As Integer, handle As Integer, trans As Integer)
             If handle >= 0 Then DrawExtendGraph(x, y, x + Graphs(handle).Width, y + Graphs(handle).Height, handle, trans)
         End Sub

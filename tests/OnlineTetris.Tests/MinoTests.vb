@@ -142,6 +142,7 @@ Public Class MinoTests
         Assert.Equal({"<Alice>a/b"}, mine.ChatList)
         Assert.False(Main.GameOverOP)
 
+        theirs.Chat = "STOP"
         mine.TCPcharacterToVar(theirs.TCPcharacter(True))
         Assert.True(Main.GameOverOP)
         Assert.False(mine.ErrorStop)
