@@ -421,15 +421,15 @@ EndWait:
             End If
 
             If DX.CheckHitKey(DX.KEY_INPUT_2) And gameMino.Score >= 7000 And Not ChangeAttacks Then
-                Dim eBuf As Integer(,) = New Integer(22, 12) {}
+                Dim boardBuf As Integer(,) = New Integer(22, 12) {}
                 ' Each pass shifts rows 0-20 down into rows 1-21, only for columns 2 to 11. Row 0
                 ' is never written, so after four passes rows 1 to 4 copy row 0 and row 21 holds
                 ' the old row 17. Row 22 and the other columns are unchanged.
                 For i As Integer = 1 To 4
-                    eBuf = gameMino.e.Clone()
+                    boardBuf = gameMino.Board.Clone()
                     For ix As Integer = 1 To 21
                         For jy As Integer = 2 To 11
-                            gameMino.e(ix, jy) = eBuf(ix - 1, jy)
+                            gameMino.Board(ix, jy) = boardBuf(ix - 1, jy)
                         Next
                     Next
                 Next

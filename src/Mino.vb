@@ -41,7 +41,7 @@ Public Class Mino
     ''' Rows 1 to 22 and columns 1 to 12 are used; column 1, column 12 and row 22 are Wall, leaving
     ''' rows 1 to 21 by columns 2 to 11 to play in.
     ''' </summary>
-    Public e(22, 12) As Integer
+    Public Board(22, 12) As Integer
 
     Public Mino2(22, 12) As Integer
 
@@ -119,17 +119,17 @@ Public Class Mino
         Dim c, l As Integer
         For c = 1 To 22 Step 1
             For l = 1 To 12 Step 1
-                e(c, l) = Empty
+                Board(c, l) = Empty
             Next
         Next
 
         For c = 1 To 22 Step 1
-            e(c, 1) = Wall
-            e(c, 12) = Wall
+            Board(c, 1) = Wall
+            Board(c, 12) = Wall
         Next
 
         For l = 1 To 12 Step 1
-            e(22, l) = Wall
+            Board(22, l) = Wall
         Next
 
         For c = 0 To 9 Step 1
@@ -192,7 +192,7 @@ Public Class Mino
             For c = 1 To 21 Step 1
                 Lines = True
                 For l = 1 To 12 Step 1
-                    If Me.e(c, l) = 0 Then
+                    If Me.Board(c, l) = 0 Then
                         Lines = False
                     End If
                 Next
@@ -200,10 +200,10 @@ Public Class Mino
                     ' Rows 1 to c each take the row above from the copy, dropping everything above
                     ' the cleared row by one; row 1 takes row 0.
                     Dim bu(22, 12) As Integer
-                    bu = CType(Me.e.Clone, Integer(,))
+                    bu = CType(Me.Board.Clone, Integer(,))
                     For I = 1 To c Step 1
                         For II = 2 To 11 Step 1
-                            Me.e(I, II) = bu(I - 1, II)
+                            Me.Board(I, II) = bu(I - 1, II)
                         Next
                     Next
                     ' The first line scores 1000 and each further line doubles it: 1, 2, 3, 4
@@ -243,7 +243,7 @@ Public Class Mino
             For l = 1 To 4 Step 1
                 ' Box cells outside the board, such as those above row 1, never collide.
                 If Me.Sy + c - 1 >= 1 And Me.Sy + c - 1 <= 22 And Me.Sx + l - 1 >= 1 And Me.Sx + l - 1 <= 12 Then
-                    If Me.Sprait(c, l) <> 0 And Me.e(Me.Sy + c - 1, Me.Sx + l - 1) <> 0 Then
+                    If Me.Sprait(c, l) <> 0 And Me.Board(Me.Sy + c - 1, Me.Sx + l - 1) <> 0 Then
                         Return True
                     End If
                 End If
@@ -333,7 +333,7 @@ Public Class Mino
                 For c = 1 To 4 Step 1
                     For l = 1 To 4 Step 1
                         If .Sprait(c, l) <> 0 Then
-                            .e(.Sy + c - 1, .Sx + l - 1) = .Sprait(c, l)
+                            .Board(.Sy + c - 1, .Sx + l - 1) = .Sprait(c, l)
                         End If
                     Next
                 Next
@@ -342,17 +342,17 @@ Public Class Mino
                 If .AttackYou > 0 Then
                     .AttackYou -= 1
                     Dim bu(22, 12) As Integer
-                    bu = CType(Me.e.Clone, Integer(,))
+                    bu = CType(Me.Board.Clone, Integer(,))
                     For I = 1 To 21 Step 1
                         For II = 2 To 11 Step 1
-                            Me.e(I, II) = bu(I + 1, II)
+                            Me.Board(I, II) = bu(I + 1, II)
                         Next
                     Next
                     For II = 2 To 11 Step 1
-                        Me.e(21, II) = Gray
+                        Me.Board(21, II) = Gray
                     Next
                     ' Int(Rnd() * 10) + 2 is 2 to 11, so the hole never replaces a wall.
-                    Me.e(21, Int(Rnd() * 10) + 2) = Empty
+                    Me.Board(21, Int(Rnd() * 10) + 2) = Empty
                 End If
                 .NewSprait()
             End If
@@ -414,7 +414,7 @@ Public Class Mino
 
             For c = 1 To 22 Step 1
                 For l = 1 To 12 Step 1
-                    Ret &= .e(c, l) & "/"
+                    Ret &= .Board(c, l) & "/"
                 Next
             Next
 
@@ -462,11 +462,11 @@ Public Class Mino
 
                     ' Position is accepted only within 12 columns and 22 rows of zero either way;
                     ' otherwise the previous value stays.
-                    If Math.Abs(CDbl(Str(1))) <= UBound(Me.e, 2) Then
+                    If Math.Abs(CDbl(Str(1))) <= UBound(Me.Board, 2) Then
                         Sx2 = Str(1)
                     End If
 
-                    If Math.Abs(CDbl(Str(2))) <= UBound(Me.e, 1) Then
+                    If Math.Abs(CDbl(Str(2))) <= UBound(Me.Board, 1) Then
                         Sy2 = Str(2)
                     End If
 
@@ -627,7 +627,7 @@ Public Class Mino
 
                         For ll = 1 To 12 Step 1
 
-                            b(gy, ll) = .e(gy, ll)
+                            b(gy, ll) = .Board(gy, ll)
 
                         Next
 
@@ -641,9 +641,9 @@ Public Class Mino
 
                                 If b(gy + 1, ll) = Empty Then
 
-                                    .e(gy + 1, ll) = .e(gy, ll)
+                                    .Board(gy + 1, ll) = .Board(gy, ll)
 
-                                    .e(gy, ll) = Empty
+                                    .Board(gy, ll) = Empty
 
                                 End If
 
@@ -680,7 +680,7 @@ Public Class Mino
 
                         ' Cells are 24 pixels, with 40 pixels at the top for the score; the
                         ' opponent's board is drawn 40 pixels further right.
-                        DrawExtendGraph(width + l * 24 - 24, height + c * 24 - 24 + 40, width + l * 24, height + c * 24 + 40, .Image(.e(c, l)), 0)
+                        DrawExtendGraph(width + l * 24 - 24, height + c * 24 - 24 + 40, width + l * 24, height + c * 24 + 40, .Image(.Board(c, l)), 0)
 
                     Else
 

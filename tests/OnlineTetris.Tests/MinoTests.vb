@@ -17,7 +17,7 @@ Public Class MinoTests
             m.SpraitLeft()
         Next
         Assert.Equal(1, m.Sx)
-        m.e(6, 5) = Mino.Gray
+        m.Board(6, 5) = Mino.Gray
         Assert.False(m.SpraitRight())
         Assert.True(m.SpraitRight())
         Assert.Equal(2, m.Sx)
@@ -33,7 +33,7 @@ Public Class MinoTests
         For Each cell In {(1, 2), (1, 3), (2, 3), (3, 3)}
             Assert.Equal(Mino.Orange, m.Sprait(cell.Item1, cell.Item2))
         Next
-        m.e(m.Sy + 2, m.Sx) = Mino.Gray
+        m.Board(m.Sy + 2, m.Sx) = Mino.Gray
         Assert.False(m.Rotate())
         Assert.Equal(turned, m.Sprait)
     End Sub
@@ -45,15 +45,15 @@ Public Class MinoTests
         Dim nextPiece = m.NextSprait.Clone()
         m.Sy = 19
         Assert.True(m.SpraitDown())
-        Assert.Equal(Mino.Yellow, m.e(20, 5))
-        Assert.Equal(Mino.Yellow, m.e(21, 6))
+        Assert.Equal(Mino.Yellow, m.Board(20, 5))
+        Assert.Equal(Mino.Yellow, m.Board(21, 6))
         Assert.Equal(nextPiece, m.Sprait)
         Assert.Equal(0, m.Sy)
         Assert.False(m.GameOver)
 
         m.Sprait = m.NumToArray(Mino.Yellow)
         For c = 2 To 11
-            m.e(3, c) = Mino.Gray
+            m.Board(3, c) = Mino.Gray
         Next
         m.SpraitDown()
         Assert.True(m.GameOver)
@@ -66,13 +66,13 @@ Public Class MinoTests
         m.AttackMag = 1.5
         m.AttackYou = 1
         For c = 2 To 11
-            m.e(21, c) = Mino.Gray
+            m.Board(21, c) = Mino.Gray
         Next
-        m.e(20, 3) = Mino.Red
+        m.Board(20, 3) = Mino.Red
         Assert.Equal(1, m.LineClear())
-        Assert.Equal(Mino.Red, m.e(21, 3))
-        Assert.Equal(Mino.Empty, m.e(20, 3))
-        Assert.Equal(Mino.Wall, m.e(22, 6))
+        Assert.Equal(Mino.Red, m.Board(21, 3))
+        Assert.Equal(Mino.Empty, m.Board(20, 3))
+        Assert.Equal(Mino.Wall, m.Board(22, 6))
         Assert.Equal(2000.0, m.Score)
         Assert.Equal(2, m.AttackBuffer)
         Assert.NotEqual(-1.0, m.AttackID)
@@ -80,7 +80,7 @@ Public Class MinoTests
 
         For r = 20 To 21
             For c = 2 To 11
-                m.e(r, c) = Mino.Gray
+                m.Board(r, c) = Mino.Gray
             Next
         Next
         Assert.Equal(2, m.LineClear())
@@ -94,15 +94,15 @@ Public Class MinoTests
     Public Sub EachLockedPieceTakesOneGarbageRow()
         Dim m = NewMino()
         m.AttackYou = 2
-        m.e(21, 2) = Mino.Red
+        m.Board(21, 2) = Mino.Red
         m.Sprait = m.NumToArray(Mino.Yellow)
         m.Sx = 6
         m.Sy = 19
         m.SpraitDown()
         Assert.Equal(1, m.AttackYou)
-        Assert.Equal(Mino.Red, m.e(20, 2))
-        Assert.Equal(Mino.Yellow, m.e(19, 7))
-        Dim row = Enumerable.Range(2, 10).Select(Function(c) m.e(21, c)).ToArray()
+        Assert.Equal(Mino.Red, m.Board(20, 2))
+        Assert.Equal(Mino.Yellow, m.Board(19, 7))
+        Dim row = Enumerable.Range(2, 10).Select(Function(c) m.Board(21, c)).ToArray()
         Assert.Equal(1, row.Count(Function(v) v = Mino.Empty))
         Assert.Equal(9, row.Count(Function(v) v = Mino.Gray))
     End Sub
@@ -114,7 +114,7 @@ Public Class MinoTests
         theirs.Sx = 5
         theirs.Sy = 7
         theirs.Score = 3000
-        theirs.e(21, 3) = Mino.Red
+        theirs.Board(21, 3) = Mino.Red
         theirs.HoldSprait = theirs.NumToArray(Mino.Purple)
         theirs.AttackBuffer = 3
         theirs.AttackID = 42
@@ -154,15 +154,15 @@ Public Class MinoTests
     Public Sub WithGravityLooseBlocksFallEvery240thDraw()
         Dim m = NewMino()
         m.Gravity = True
-        m.e(10, 5) = Mino.Red
-        m.e(21, 3) = Mino.Green
+        m.Board(10, 5) = Mino.Red
+        m.Board(21, 3) = Mino.Green
         For i = 1 To 239
             m.Draw(20, 20, True)
         Next
-        Assert.Equal(Mino.Red, m.e(10, 5))
+        Assert.Equal(Mino.Red, m.Board(10, 5))
         m.Draw(20, 20, True)
-        Assert.Equal(Mino.Empty, m.e(10, 5))
-        Assert.Equal(Mino.Red, m.e(11, 5))
-        Assert.Equal(Mino.Green, m.e(21, 3))
+        Assert.Equal(Mino.Empty, m.Board(10, 5))
+        Assert.Equal(Mino.Red, m.Board(11, 5))
+        Assert.Equal(Mino.Green, m.Board(21, 3))
     End Sub
 End Class
