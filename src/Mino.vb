@@ -192,7 +192,7 @@ Public Class Mino
             For c = 1 To 21 Step 1
                 Lines = True
                 For l = 1 To 12 Step 1
-                    If Me.Board(c, l) = 0 Then
+                    If Me.Board(c, l) = Empty Then
                         Lines = False
                     End If
                 Next
@@ -243,7 +243,7 @@ Public Class Mino
             For l = 1 To 4 Step 1
                 ' Box cells outside the board, such as those above row 1, never collide.
                 If Me.Sy + c - 1 >= 1 And Me.Sy + c - 1 <= 22 And Me.Sx + l - 1 >= 1 And Me.Sx + l - 1 <= 12 Then
-                    If Me.Sprait(c, l) <> 0 And Me.Board(Me.Sy + c - 1, Me.Sx + l - 1) <> 0 Then
+                    If Me.Sprait(c, l) <> Empty And Me.Board(Me.Sy + c - 1, Me.Sx + l - 1) <> Empty Then
                         Return True
                     End If
                 End If
@@ -272,7 +272,7 @@ Public Class Mino
         Dim Ret(4, 4) As Integer
         For c = 1 To 4 Step 1
             For l = 1 To 4 Step 1
-                Ret(c, l) = 0
+                Ret(c, l) = Empty
             Next
         Next
         Select Case num
@@ -332,7 +332,7 @@ Public Class Mino
                 End If
                 For c = 1 To 4 Step 1
                     For l = 1 To 4 Step 1
-                        If .Sprait(c, l) <> 0 Then
+                        If .Sprait(c, l) <> Empty Then
                             .Board(.Sy + c - 1, .Sx + l - 1) = .Sprait(c, l)
                         End If
                     Next
@@ -601,9 +601,9 @@ Public Class Mino
             SetDrawBlendMode(DX_BLENDMODE_ALPHA, 180)
 
             For a As Integer = Me.ChatList.Count - 1 To 0 Step -1
-                ' The newest line sits just above y = 658; older lines stack upward one font
-                ' height each.
-                DrawString(0, 658 - ((Me.ChatList.Count - a) * GetFontSize), Me.ChatList.Item(a), GetColor(255, 255, 255))
+                ' The newest line sits just above the screen's bottom edge; older lines stack upward
+                ' one font height each.
+                DrawString(0, Main.ScreenY - ((Me.ChatList.Count - a) * GetFontSize), Me.ChatList.Item(a), GetColor(255, 255, 255))
             Next
 
             SetDrawBlendMode(DX_BLENDMODE_NOBLEND, 0)
