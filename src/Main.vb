@@ -148,7 +148,6 @@ LIstTargetServer:
 
         Dim NoDown As Boolean = False
         Dim NoUP As Boolean = False
-        Dim NoEn As Boolean = False
 
         Do
             IfEnd()
@@ -370,8 +369,7 @@ EndWait:
                 ' one.
                 If Not ChangeHolds Then
                     ChangeHolds = True
-                    Dim SpraitBuffer As Integer(,) = New Integer(4, 4) {}
-                    SpraitBuffer = gameMino.HoldSprait
+                    Dim SpraitBuffer As Integer(,) = gameMino.HoldSprait
                     gameMino.HoldSprait = gameMino.Sprait
                     If gameMino.Holds Then
                         gameMino.Sprait = SpraitBuffer
@@ -421,7 +419,7 @@ EndWait:
             End If
 
             If DX.CheckHitKey(DX.KEY_INPUT_2) And gameMino.Score >= 7000 And Not ChangeAttacks Then
-                Dim boardBuf As Integer(,) = New Integer(22, 12) {}
+                Dim boardBuf As Integer(,)
                 ' Each pass shifts rows 0-20 down into rows 1-21, only for columns 2 to 11. Row 0
                 ' is never written, so after four passes rows 1 to 4 copy row 0 and row 21 holds
                 ' the old row 17. Row 22 and the other columns are unchanged.

@@ -199,8 +199,7 @@ Public Class Mino
                 If Lines Then
                     ' Rows 1 to c each take the row above from the copy, dropping everything above
                     ' the cleared row by one; row 1 takes row 0.
-                    Dim bu(22, 12) As Integer
-                    bu = CType(Me.Board.Clone, Integer(,))
+                    Dim bu As Integer(,) = CType(Me.Board.Clone, Integer(,))
                     For I = 1 To c Step 1
                         For II = 2 To 11 Step 1
                             Me.Board(I, II) = bu(I - 1, II)
@@ -341,8 +340,7 @@ Public Class Mino
                 ' row 1's contents are lost, and row 21 becomes Gray with one hole.
                 If .AttackYou > 0 Then
                     .AttackYou -= 1
-                    Dim bu(22, 12) As Integer
-                    bu = CType(Me.Board.Clone, Integer(,))
+                    Dim bu As Integer(,) = CType(Me.Board.Clone, Integer(,))
                     For I = 1 To 21 Step 1
                         For II = 2 To 11 Step 1
                             Me.Board(I, II) = bu(I + 1, II)
@@ -546,8 +544,7 @@ Public Class Mino
         Return n >= 0 And n <= UBound(Me.Image)
     End Function
     Public Function Rotate() As Boolean
-        Dim sp(4, 4) As Integer
-        sp = CType(Me.Sprait.Clone, Integer(,))
+        Dim sp As Integer(,) = CType(Me.Sprait.Clone, Integer(,))
         For c = 1 To 4 Step 1
             For l = 1 To 4 Step 1
                 ' Turns the 4x4 box counter-clockwise: old cell (r, k) moves to (5 - k, r), so the
@@ -557,7 +554,7 @@ Public Class Mino
         Next
         ' A turn that collides is undone and returns False; no other position is tried.
         If Me.TouchSprait Then
-            Me.Sprait = CType(sp.Clone, Integer(,))
+            Me.Sprait = sp
             Return False
         Else
             Return True

@@ -39,12 +39,12 @@ Public Class Online
                 Return ""
             End If
             resSize = ns.Read(resBytes, 0, resBytes.Length)
-            If (resSize = 0) Then
+            If resSize = 0 Then
                 Console.WriteLine("ErrorOfRead")
                 Return ""
             End If
             ms.Write(resBytes, 0, resSize)
-        Loop While (ns.DataAvailable OrElse (Not (resBytes(resSize - 1) = 10)))
+        Loop While ns.DataAvailable OrElse resBytes(resSize - 1) <> 10
 
         ' GetBuffer may exceed the written data, so only ms.Length bytes are decoded.
         Dim resMsg As String = enc.GetString(ms.GetBuffer(), 0, CType(ms.Length, Integer))
