@@ -44,7 +44,7 @@ Module Main
 
 TitleSTART:
         'ゲームスタートの描画
-        Dim StrArr(3) As Integer
+        Dim SizeYArr(3) As Integer
         Dim SizeXArr(3) As Integer
         Dim DrawX(3) As Integer
         Dim DrawY(3) As Integer
@@ -54,7 +54,7 @@ TitleSTART:
         Str(3) = "終了"
 
         For i As Integer = 1 To 3
-            StrArr(i) = 30
+            SizeYArr(i) = 30
             SizeXArr(i) = DX.GetDrawStringWidthToHandle(Str(i), -1, BigFont1)
             DrawX(i) = 422 - SizeXArr(i) / 2
             DrawY(i) = 300 + i * 40 - 40
@@ -74,7 +74,7 @@ TitleSTART:
 
             Dim Number As Integer = 0
             For i As Integer = 1 To 3
-                If MousePointX > DrawX(i) And MousePointX < DrawX(i) + SizeXArr(i) And MousePointY > DrawY(i) And MousePointY < DrawY(i) + StrArr(i) Then
+                If MousePointX > DrawX(i) And MousePointX < DrawX(i) + SizeXArr(i) And MousePointY > DrawY(i) And MousePointY < DrawY(i) + SizeYArr(i) Then
                     Select Case i
                         Case 1
                             DX.DrawStringToHandle(DrawX(i), DrawY(i), Str(i), DX.GetColor(255, 255, 0), BigFont1)

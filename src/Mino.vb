@@ -453,8 +453,8 @@ Public Class Mino
             ' Several messages can arrive in one read, one per line; each is applied in order, so
             ' the last line's state wins.
             Dim msg2 As String() = msg.Split(vbLf)
-            For Ws As Integer = 0 To UBound(msg2)
-                Dim Str As String() = (msg2(Ws)).Split("/")
+            For i As Integer = 0 To UBound(msg2)
+                Dim Str As String() = msg2(i).Split("/")
 
                 If Str(0) = "INFO" Then
 
